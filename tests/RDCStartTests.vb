@@ -28,12 +28,14 @@ Public Class RDCStartTests
         Run("bash", "drive.sh " & drive & " 9 10", AppDomain.CurrentDomain.BaseDirectory)
         Assert.Equal(0, Run("mono", """" & Launcher.Assembly.Location & """ scan Foo.exe bar", drive).ExitCode)
 
-        Dim log As String = drive & "/C:/Program Files (x86)/CalteTraRDC/started.log"
+        Dim folder As String = drive & "/C:/Program Files (x86)/CalteTraRDC"
+        Dim log As New FileInfo(folder & "/started.log")
         For wait As Integer = 1 To 100
-            If File.Exists(log) Then Exit For
+            log.Refresh()
+            If log.Exists AndAlso log.Length > 0 Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.Equal({"started FENVAVELRemoteScan-10.exe with 'SCAN BAR' in " & drive & "/C:/Program Files (x86)/CalteTraRDC"}, File.ReadAllLines(log))
+        Assert.Equal({"started FENVAVELRemoteScan-10.exe with 'SCAN BAR' in " & folder}, File.ReadAllLines(log.FullName))
         Assert.Empty(Directory.GetFiles(drive, "*TestWrite.txt", SearchOption.AllDirectories))
     End Sub
 
