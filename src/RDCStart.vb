@@ -104,7 +104,7 @@ Module RDCStart
         End Try
 
         If OldestFileInfo Is Nothing Then
-            ErrorMessage = "FENVAVELRemoteScan application not found."
+            If SetProcessStartVariables Then ErrorMessage = "FENVAVELRemoteScan application not found."
             SetProcessStartVariables = False
         Else
 
@@ -120,9 +120,10 @@ Module RDCStart
                 'Loop through the parameters and pick out all but the executable name (which is ParamCount(0))
                 For ParamCount = 0 To Environment.GetCommandLineArgs.Length - 1
                     Param = Environment.GetCommandLineArgs(ParamCount).ToUpper
-                    ' Any argument containing ".EXE" anywhere is dropped, not just index 0. Every
-                    ' kept argument is upper-cased and joined with single spaces without quoting.
-                    If Not Param.Contains(".EXE") Then
+                    ' Every kept argument is upper-cased, quoted when it holds a space (its trailing
+                    ' backslashes doubled, so they escape no quote) and joined with single spaces.
+                    If Param.Contains(" ") Then Param = """" & Param & Param.Substring(Param.TrimEnd("\"c).Length) & """"
+                    If ParamCount > 0 Then
                         If ProgramName <> String.Empty Then
                             ProgramName = ProgramName & " " & Param
                         Else

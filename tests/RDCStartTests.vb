@@ -26,7 +26,7 @@ Public Class RDCStartTests
     Public Sub StartsNewestVersionInItsFolderWithArguments()
         Dim drive As String = NewFolder()
         Run("bash", "drive.sh " & drive & " 9 10", AppDomain.CurrentDomain.BaseDirectory)
-        Assert.Equal(0, Run("mono", """" & Launcher.Assembly.Location & """ scan Foo.exe bar", drive).ExitCode)
+        Assert.Equal(0, Run("mono", """" & Launcher.Assembly.Location & """ scan Foo.exe bar ""my folder""", drive).ExitCode)
 
         Dim folder As String = drive & "/C:/Program Files (x86)/CalteTraRDC"
         Dim log As New FileInfo(folder & "/started.log")
@@ -35,7 +35,7 @@ Public Class RDCStartTests
             If log.Exists AndAlso log.Length > 0 Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Assert.Equal({"started FENVAVELRemoteScan-10.exe with 'SCAN BAR' in " & folder}, File.ReadAllLines(log.FullName))
+        Assert.Equal({"started FENVAVELRemoteScan-10.exe with 'SCAN' 'FOO.EXE' 'BAR' 'MY FOLDER' in " & folder}, File.ReadAllLines(log.FullName))
         Assert.Empty(Directory.GetFiles(drive, "*TestWrite.txt", SearchOption.AllDirectories))
     End Sub
 
