@@ -72,29 +72,28 @@ Module RDCStart
         Dim ProgramName As String = String.Empty
         Dim Param As String = String.Empty
         Dim ParamCount As Integer = 0
-        Dim LatestFileInfo As FileInfo = Nothing
         Dim OldestFileInfo As FileInfo = Nothing
+        Dim LatestFileInfo As FileInfo = Nothing
 
         SetProcessStartVariables = True
 
         Try
             'Get the latest version of the executable
             Dim di As DirectoryInfo = New DirectoryInfo(ProgramPath)
-            ' After this loop, OldestFileInfo holds the match with the latest LastWriteTime and
-            ' LatestFileInfo the earliest; on equal times the file listed later wins.
+            ' On equal LastWriteTimes the file listed later wins.
             For Each fi As FileInfo In di.GetFiles(CalteTraRDC_ProgramSearchString)
-                If LatestFileInfo Is Nothing Then
-                    LatestFileInfo = fi
-                Else
-                    If fi.LastWriteTime <= LatestFileInfo.LastWriteTime Then
-                        LatestFileInfo = fi
-                    End If
-                End If
                 If OldestFileInfo Is Nothing Then
                     OldestFileInfo = fi
                 Else
-                    If fi.LastWriteTime >= OldestFileInfo.LastWriteTime Then
+                    If fi.LastWriteTime <= OldestFileInfo.LastWriteTime Then
                         OldestFileInfo = fi
+                    End If
+                End If
+                If LatestFileInfo Is Nothing Then
+                    LatestFileInfo = fi
+                Else
+                    If fi.LastWriteTime >= LatestFileInfo.LastWriteTime Then
+                        LatestFileInfo = fi
                     End If
                 End If
             Next
@@ -103,7 +102,7 @@ Module RDCStart
             SetProcessStartVariables = False
         End Try
 
-        If OldestFileInfo Is Nothing Then
+        If LatestFileInfo Is Nothing Then
             If SetProcessStartVariables Then ErrorMessage = "FENVAVELRemoteScan application not found."
             SetProcessStartVariables = False
         Else
@@ -112,7 +111,7 @@ Module RDCStart
             ' ProgramPath already ends in a backslash, so the name is appended directly. With
             ' UseShellExecute off, FileName must be this full path because WorkingDirectory is not
             ' used to find it.
-            p.FileName = ProgramPath & OldestFileInfo.Name
+            p.FileName = ProgramPath & LatestFileInfo.Name
 
             p.UseShellExecute = False
 
