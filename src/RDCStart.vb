@@ -69,7 +69,7 @@ Module RDCStart
 
     Private Function SetProcessStartVariables(ByVal ProgramPath As String) As Boolean
 
-        Dim ProgramName As String = String.Empty
+        Dim ProgramArguments As String = String.Empty
         Dim Param As String = String.Empty
         Dim ParamCount As Integer = 0
         Dim OldestFileInfo As FileInfo = Nothing
@@ -123,10 +123,10 @@ Module RDCStart
                     ' backslashes doubled, so they escape no quote) and joined with single spaces.
                     If Param.Contains(" ") Then Param = """" & Param & Param.Substring(Param.TrimEnd("\"c).Length) & """"
                     If ParamCount > 0 Then
-                        If ProgramName <> String.Empty Then
-                            ProgramName = ProgramName & " " & Param
+                        If ProgramArguments <> String.Empty Then
+                            ProgramArguments = ProgramArguments & " " & Param
                         Else
-                            ProgramName = Param
+                            ProgramArguments = Param
                         End If
 
                     End If
@@ -137,8 +137,8 @@ Module RDCStart
             End Try
 
             ' Arguments stays unset when nothing is left after filtering.
-            If ProgramName <> String.Empty Then
-                p.Arguments = ProgramName
+            If ProgramArguments <> String.Empty Then
+                p.Arguments = ProgramArguments
             End If
 
         End If
